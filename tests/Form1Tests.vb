@@ -1,0 +1,59 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class Form1Tests
+    Implements IDisposable
+
+    Private Const Profile As String = "C:\mach3\aculite.xml"
+    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+    Private ReadOnly previousFolder As String = Environment.CurrentDirectory
+    Private editor As Form1
+
+    Public Sub New()
+        Directory.CreateDirectory(folder)
+        Environment.CurrentDirectory = folder
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        editor?.Dispose()
+        Environment.CurrentDirectory = previousFolder
+        Directory.Delete(folder, True)
+    End Sub
+
+    Private Shared Function ProfileXml(pin1 As Integer) As String
+        Return "<profile><Input1Active>1</Input1Active><Input1Port>1</Input1Port><Input1Pin>" & pin1 & "</Input1Pin>" &
+            "<Input2Active>0</Input2Active><Input2Port>1</Input2Port><Input2Pin>11</Input2Pin>" &
+            "<Input3Active>1</Input3Active><Input3Port>2</Input3Port><Input3Pin>12</Input3Pin></profile>"
+    End Function
+
+    ' Shows the editor; a timer closes every message box it opens.
+    Private Sub OpenEditor()
+        Using closer As New Timer() With {.Interval = 50}
+            AddHandler closer.Tick, Sub()
+                                        For Each shown In Application.OpenForms.OfType(Of Form)().Where(Function(f) f IsNot editor).ToList()
+                                            shown.Close()
+                                        Next
+                                    End Sub
+            closer.Start()
+            editor = New Form1()
+            editor.Show()
+        End Using
+    End Sub
+
+    Private Function Box(name As String) As TextBox
+        Return DirectCast(editor.Controls.Find(name, True).SingleOrDefault(), TextBox)
+    End Function
+
+    <Fact>
+    Public Sub OpensTheEditorOnAProfile()
+        File.WriteAllText(Profile, ProfileXml(10))
+        OpenEditor()
+        Assert.Equal("1", Box("Port_1").Text)
+        Assert.True(Box("Port_1").ReadOnly)
+        Assert.Equal("10", Box("Pin_1").Text)
+        Assert.Equal("2", Box("Port_3").Text)
+        Assert.True(Box("Port_3").ReadOnly)
+        Assert.Equal("12", Box("Pin_3").Text)
+        Assert.Null(Box("Port_2"))
+        Assert.Null(Box("Pin_2"))
+    End Sub
+End Class
