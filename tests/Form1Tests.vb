@@ -56,4 +56,38 @@ Public Class Form1Tests
         Assert.Null(Box("Port_2"))
         Assert.Null(Box("Pin_2"))
     End Sub
+
+    <Theory>
+    <InlineData(Nothing)>
+    <InlineData("<profile><Input1Active>1</Input1Active>")>
+    Public Sub ClosesWithoutRowsWhenNoProfileCanBeRead(content As String)
+        If content IsNot Nothing Then File.WriteAllText(Profile, content)
+        OpenEditor()
+        Assert.True(editor.IsDisposed)
+        Assert.Null(Box("Pin_1"))
+    End Sub
+
+    <Fact>
+    Public Sub RefusesToOpenWhileMach3Runs()
+        File.WriteAllText(Profile, ProfileXml(10))
+        Dim stub As New ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/mach3")) With {.UseShellExecute = False}
+        Using mach3 = Process.Start(stub)
+            Try
+                Assert.True(Threading.SpinWait.SpinUntil(Function() Process.GetProcessesByName("mach3").Length > 0, 5000))
+                OpenEditor()
+            Finally
+                mach3.Kill()
+            End Try
+        End Using
+        Assert.True(editor.IsDisposed)
+        Assert.Null(Box("Pin_1"))
+    End Sub
+
+    <Fact>
+    Public Sub ListsWaterjetInputsWhenThereIsNoAculiteProfile()
+        File.WriteAllText("C:\mach3\waterjet.xml", ProfileXml(10))
+        OpenEditor()
+        Assert.Equal("10", Box("Pin_1").Text)
+        Assert.Equal("12", Box("Pin_3").Text)
+    End Sub
 End Class
