@@ -77,7 +77,7 @@ Public Class Form1
         ParseXmlAndCreateControls()
 
         ' Password controls - directly in scrollPanel
-        Dim passwordY As Integer = inputConfigs.Count * 45 + 30 ' Add 30 for button row offset
+        Dim passwordY As Integer = inputConfigs.Count * 40 + 80 ' Right below the last input row
 
         Dim passwordLabel As New Label()
         passwordLabel.Text = "Password:"
