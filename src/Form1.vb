@@ -217,8 +217,8 @@ Public Class Form1
         Try
             For Each config In inputConfigs
                 Dim pinNode = xmlDoc.SelectSingleNode($"//Input{config.Index}Pin")
-                ' Pin text that is not numeric leaves the old value in place, with no message.
-                If pinNode IsNot Nothing AndAlso IsNumeric(config.PinTextBox.Text) Then
+                ' Pin text that is not a whole number leaves the old value in place, with no message.
+                If pinNode IsNot Nothing AndAlso Integer.TryParse(config.PinTextBox.Text, Nothing) Then
                     pinNode.InnerText = config.PinTextBox.Text
                 End If
             Next

@@ -127,11 +127,11 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub SaveWritesNumericPinsBehindThePassword()
+    Public Sub SaveWritesWholeNumberPinsBehindThePassword()
         File.WriteAllText(Profile, ProfileXml(10))
         OpenEditor()
         Box("Pin_1").Text = "20"
-        Box("Pin_3").Text = "pin"
+        Box("Pin_3").Text = "1.5"
         Assert.True(Box("PasswordTextBox").Top >= Box("Pin_3").Bottom)
         Box("PasswordTextBox").Text = "wrong"
         Click("Save Changes")
