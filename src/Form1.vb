@@ -113,9 +113,9 @@ Public Class Form1
         ' Clear only input-related controls
         For Each ctrl As Control In scrollPanel.Controls.OfType(Of Control)().ToList()
             If TypeOf ctrl Is Button Then
-                If DirectCast(ctrl, Button).Text <> "Backup XML" AndAlso
-               DirectCast(ctrl, Button).Text <> "Restore XML" AndAlso
-               DirectCast(ctrl, Button).Text <> "Save Changes" Then
+                If ctrl.Text <> "Backup XML" AndAlso
+               ctrl.Text <> "Restore XML" AndAlso
+               ctrl.Text <> "Save Changes" Then
                     scrollPanel.Controls.Remove(ctrl)
                 End If
             ElseIf ctrl IsNot passwordTextBox AndAlso ctrl.Text <> "Password:" Then
