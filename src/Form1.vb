@@ -185,8 +185,8 @@ Public Class Form1
     Private Sub RestoreButton_Click(sender As Object, e As EventArgs)
         Try
             Dim desktopPath As String = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
-            Dim xmlFileName As String = "backup_" & Path.GetFileName(xmlFilePath)
-            Dim backupPath As String = Path.Combine(desktopPath, xmlFileName)
+            Dim backupFileName As String = "backup_" & Path.GetFileName(xmlFilePath)
+            Dim backupPath As String = Path.Combine(desktopPath, backupFileName)
 
             ' Copy, reload, then rebuild in this order, so the document and boxes match the
             ' restored file. Otherwise a later save would write the old document back.
